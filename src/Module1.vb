@@ -222,7 +222,7 @@ Module Module1
             tksin = False
             ' In opt6 the first character after the first six chooses calendar mode when it is C.
             ' The dates then come from the last 21 characters, as for opt4.
-            If UCase(Left(callfrom.Substring(6), 1)) = "C" Then
+            If UCase(Mid(callfrom, 7, 1)) = "C" Then
                 optf = True
             End If
         End If

@@ -780,7 +780,7 @@ dcont:
                             Loop
 wpk:
                             Do Until dtx >= tskx.PatternEndDate Or dtx >= tfinishdate
-                                Do Until dtx.DayOfWeek = DayOfWeek.Saturday
+                                Do
                                     If dtx > tskx.PatternStartDate And dtx <= tskx.PatternEndDate Then
                                         ' A day is in the pattern when its bit is set in
                                         ' DayOfWeekMask. For example, Wednesday gives 8, and a
@@ -801,6 +801,7 @@ wpk:
                                         End If
                                     End If
 enddte:
+                                    If dtx.DayOfWeek = DayOfWeek.Saturday Then Exit Do
                                     dtx = dtx.AddDays(1)
                                 Loop
                                 ' The inner loop leaves dtx on Saturday. Rewinding to Sunday
@@ -1028,9 +1029,9 @@ debdone:
                             dtx = rx(rxi)
                             If rx(rxi) <> #12:00:00 AM# Then
                                 If aptt.Location = "" Then
-                                    msppPrj.PutCell(milcnt, 4, aptt.Subject)
+                                    msppPrj.PutCell(milcnt, 5, aptt.Subject)
                                 Else
-                                    msppPrj.putcell(milcnt, 4, aptt.Subject & " (" & aptt.Location & ")")
+                                    msppPrj.putcell(milcnt, 5, aptt.Subject & " (" & aptt.Location & ")")
                                 End If
                                 ' Each occurrence ends at its date plus Duration minutes, so a
                                 ' late appointment can end on the next day. The hour and minute on

@@ -1,6 +1,4 @@
 Public Class AppointmentImportTests
-    Private Shared ReadOnly Sample As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sample-store.xml"))
-
     Private Shared Function Appointment(subject As String, start As String, recurrence As String) As String
         Return "<appointment Subject=""" & subject & """ Start=""" & start & "T10:00"" End=""" & start & "T11:00"">" &
             If(recurrence = "", "", "<recurrence " & recurrence & " />") & "</appointment>"
@@ -16,7 +14,7 @@ Public Class AppointmentImportTests
         Assert.Equal("Appointment Body: Weekly status.", symbols(1).@symbolnotes)
         Assert.Null(run.Chart.Element("line").Element("symbol").@symbolhour)
         Assert.Equal({"1/1/2027", "1/31/2027"}, {run.Chart.@start, run.Chart.@end})
-        Assert.Equal({"3 daily 2", "4 daily 1"}, run.Chart.Elements("heading").Select(Function(h) h.@level & " " & h.@unit & " " & h.@count))
+        Assert.Equal({"3 daily 2", "4 daily 1"}, run.Headings)
     End Sub
 
     <Fact>
@@ -24,7 +22,7 @@ Public Class AppointmentImportTests
         Dim run As New Run("opt6 /C 01/14/2027 01/15/2027", Sample.Replace("current=""Tasks""", "current=""Calendar"""))
         Assert.Equal({"Dentist:1/14/2027 5,1/14/2027 6"}, run.Rows)
         Assert.Equal({"1/14/2027", "1/15/2027"}, {run.Chart.@start, run.Chart.@end})
-        Assert.Equal({"3 daily 4", "4 hourly 2"}, run.Chart.Elements("heading").Select(Function(h) h.@level & " " & h.@unit & " " & h.@count))
+        Assert.Equal({"3 daily 4", "4 hourly 2"}, run.Headings)
         Assert.DoesNotContain("Pick", run.Errors)
     End Sub
 
@@ -43,13 +41,13 @@ Public Class AppointmentImportTests
         Assert.Equal({"In:2/1/2027", "W:2/6/2027", "N:2/9/2027", "W:2/15/2027", "M:2/15/2027", "W:2/20/2027", "W:3/1/2027", "N:3/9/2027",
             "Y:3/30/2027", "Z:4/5/2027", "N:4/13/2027", "M:4/15/2027", "D:4/25/2027", "D:4/27/2027", "D:4/29/2027"},
             run.Rows.Select(Function(r) r.Substring(0, r.IndexOf(" "c))))
-        Assert.Equal({"3 weekly 1"}, run.Chart.Elements("heading").Select(Function(h) h.@level & " " & h.@unit & " " & h.@count))
+        Assert.Equal({"3 weekly 1"}, run.Headings)
     End Sub
 
     <Fact>
     Public Sub RangeAcrossAYearEndClearsTheDetailedHeadings()
         Dim run As New Run("/d opt4 12/20/2026 01/10/2027", Sample)
         Assert.Equal({"Holiday", "Team meeting (Room 4)"}, run.Rows.Select(Function(r) r.Split(":"c)(0)))
-        Assert.Equal({"3 none 0", "4 none 0"}, run.Chart.Elements("heading").Select(Function(h) h.@level & " " & h.@unit & " " & h.@count))
+        Assert.Equal({"3 none 0", "4 none 0"}, run.Headings)
     End Sub
 End Class

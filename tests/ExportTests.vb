@@ -1,6 +1,4 @@
 Public Class ExportTests
-    Private Shared ReadOnly Sample As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sample-store.xml"))
-
     ' Exports the chart document, saved under a name with a space, into the folder typed at the picker.
     Private Shared Function Export(mode As String, chart As String, folder As String) As Run
         Dim document = Path.Combine(Path.GetTempPath(), "olimport " & Path.GetRandomFileName())

@@ -2,6 +2,10 @@
 
 ' Runs the built OLIMPORT.exe under Mono as a person would: its arguments, its own store file and
 ' its standard input. Message boxes with the given title are closed with Return, as a person would.
+Public Module Stores
+    Public ReadOnly Sample As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sample-store.xml"))
+End Module
+
 Public Class Run
     Public Output As String
     Public Errors As String
@@ -52,6 +56,13 @@ if [ -n ""$w"" ] && [ ""$w"" != ""$last"" ]; then sleep 0.3; xdotool windowfocus
         Get
             Return Chart.Elements("line").Select(Function(l) l.Elements("cell").First(Function(c) c.@column = "5").Value & ":" &
                 String.Join(",", l.Elements("symbol").Select(Function(s) s.@date & " " & s.@type))).ToArray()
+        End Get
+    End Property
+
+    ' The chart's date headings as "level unit count".
+    Public ReadOnly Property Headings As String()
+        Get
+            Return Chart.Elements("heading").Select(Function(h) h.@level & " " & h.@unit & " " & h.@count).ToArray()
         End Get
     End Property
 End Class

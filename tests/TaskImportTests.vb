@@ -1,6 +1,4 @@
 Public Class TaskImportTests
-    Private Shared ReadOnly Sample As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sample-store.xml"))
-
     <Fact>
     Public Sub Opt1ImportsOnlyCompleteTasksWithWorkNotes()
         Dim run As New Run("opt1", Sample, "Tasks" & vbLf)

@@ -101,13 +101,10 @@ Public Class Folder
     End Property
 End Class
 
-Public Class Items
+' A list numbered from 1, as Outlook's collections are.
+Public MustInherit Class OneBasedList(Of T)
     Implements IEnumerable
-    Private ReadOnly List As List(Of Object)
-
-    Friend Sub New(app As Application, folder As XElement)
-        List = folder.Elements().Select(Function(e) If(e.Name = "task", CObj(New TaskItem(app, e)), New AppointmentItem(e))).ToList()
-    End Sub
+    Protected List As List(Of T)
 
     Public ReadOnly Property Count As Integer
         Get
@@ -115,7 +112,7 @@ Public Class Items
         End Get
     End Property
 
-    Default Public ReadOnly Property Item(Index As Integer) As Object
+    Default Public ReadOnly Property Item(Index As Integer) As T
         Get
             Return List(Index - 1)
         End Get
@@ -124,6 +121,14 @@ Public Class Items
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         Return List.GetEnumerator()
     End Function
+End Class
+
+Public Class Items
+    Inherits OneBasedList(Of Object)
+
+    Friend Sub New(app As Application, folder As XElement)
+        List = folder.Elements().Select(Function(e) If(e.Name = "task", CObj(New TaskItem(app, e)), New AppointmentItem(e))).ToList()
+    End Sub
 End Class
 
 Public Class TaskItem
@@ -217,21 +222,11 @@ Public Class RecurrencePattern
 End Class
 
 Public Class Exceptions
-    Private ReadOnly List As List(Of Exception)
+    Inherits OneBasedList(Of Exception)
 
     Friend Sub New(list As List(Of Exception))
         Me.List = list
     End Sub
-
-    Public ReadOnly Property Count As Integer
-        Get
-            Return List.Count
-        End Get
-    End Property
-
-    Public Function Item(Index As Integer) As Exception
-        Return List(Index - 1)
-    End Function
 End Class
 
 Public Class Exception

@@ -23,11 +23,12 @@ Public Class Schedule
         Return Lines(number - 1)
     End Function
 
-    Private Function Part(name As String, key As String, value As Object) As XElement
-        Dim element = Document.Root.Elements(name).FirstOrDefault(Function(e) e.Attribute(key)?.Value = CStr(value))
+    ' The child named so whose key attribute has the value, made when there is none.
+    Private Shared Function Part(parent As XElement, name As String, key As String, value As Object) As XElement
+        Dim element = parent.Elements(name).FirstOrDefault(Function(e) e.Attribute(key)?.Value = CStr(value))
         If element Is Nothing Then
             element = New XElement(name, New XAttribute(key, value))
-            Document.Root.Add(element)
+            parent.Add(element)
         End If
         Return element
     End Function
@@ -57,12 +58,7 @@ Public Class Schedule
     End Function
 
     Public Sub putcell(line As Integer, column As Integer, value As Object)
-        Dim cell = Me.Line(line).Elements("cell").FirstOrDefault(Function(e) e.@column = CStr(column))
-        If cell Is Nothing Then
-            cell = New XElement("cell", New XAttribute("column", column))
-            Me.Line(line).Add(cell)
-        End If
-        cell.Value = CStr(value)
+        Part(Me.Line(line), "cell", "column", column).Value = CStr(value)
     End Sub
 
     Public Sub addsymbol(line As Integer, symboldate As String, type As Integer, Optional connector As Object = Nothing, Optional connectorend As Object = Nothing)
@@ -105,11 +101,11 @@ Public Class Schedule
     End Sub
 
     Public Sub setcolumnproperty(column As Integer, name As String, value As Object)
-        Part("column", "number", column).SetAttributeValue(name, value)
+        Part(Document.Root, "column", "number", column).SetAttributeValue(name, value)
     End Sub
 
     Public Sub setdateheading(level As Integer, unit As String, count As Integer)
-        Dim heading = Part("heading", "level", level)
+        Dim heading = Part(Document.Root, "heading", "level", level)
         heading.SetAttributeValue("unit", unit)
         heading.SetAttributeValue("count", count)
     End Sub

@@ -98,8 +98,8 @@ Module Module1
         Dim newdate As Date
         Dim apend As Date
         Dim sort As String
-        Dim task As Outlook.TaskItem
-        Dim aptt As Outlook.AppointmentItem
+        Dim task As Object
+        Dim aptt As Object
         Dim MarkComp As Boolean
         Dim noshading As Boolean
         Dim nstrtdate As Boolean

@@ -30,7 +30,7 @@ Public Class AppointmentImportTests
     Public Sub RecurrenceTypesExpandWithinTheRangeLessDeletedOccurrences()
         Dim run As New Run("/d opt4 02/01/2027 04/30/2027", "<store><folder name=""Calendar"">" &
             Appointment("In", "2027-02-01", "") & Appointment("Out", "2027-05-03", "") &
-            "<appointment Subject=""Late"" Start=""2027-04-30T09:00"" End=""2027-05-01T09:00"" />" &
+            "<appointment Subject=""Late"" Start=""2027-04-30T09:00"" End=""2027-05-01T09:00"" />" & "<task Subject=""T"" DueDate=""2027-02-02"" />" &
             Appointment("D", "2027-04-25", "RecurrenceType=""0"" Interval=""2"" PatternStartDate=""2027-04-25"" PatternEndDate=""2027-05-10""") &
             Appointment("W", "2027-02-06", "RecurrenceType=""1"" Interval=""2"" DayOfWeekMask=""66"" PatternStartDate=""2027-02-06"" PatternEndDate=""2027-03-01""") &
             Appointment("M", "2027-01-20", "RecurrenceType=""2"" Interval=""1"" DayOfMonth=""15"" PatternStartDate=""2027-01-20"" PatternEndDate=""2027-12-31""").Replace(" />", "><exception Deleted=""true"" OriginalDate=""2027-03-15"" /></recurrence>") &

@@ -47,7 +47,7 @@ Public Class TaskImportTests
             "<task Subject=""C"" Body=""n"" DueDate=""2027-03-20"" DateCompleted=""2027-03-25"" />" &
             "<task Subject=""D"" Body=""n"" DueDate=""2027-03-20"" DateCompleted=""2027-03-15"" />" &
             "<task Subject=""E"" Body=""n"" StartDate=""2027-03-10"" DueDate=""2027-03-20"" DateCompleted=""2027-03-20"" />" &
-            "</folder></store>")
+            "<appointment Subject=""F"" Start=""2027-03-12T10:00"" End=""2027-03-12T11:00"" /></folder></store>")
         Assert.Equal({"A:3/5/2027 8,3/10/2027 1,3/20/2027 2", "B:3/10/2027 1,3/20/2027 2,3/25/2027 8", "E:3/10/2027 1,3/20/2027 2",
             "D:3/15/2027 8,3/20/2027 2", "C:3/20/2027 2,3/25/2027 8"}, run.Rows)
         Dim noted = run.Chart.Descendants("symbol").Where(Function(s) s.@symbolnotes = "n")

@@ -742,7 +742,7 @@ Middle:
                             ' occurrences. An Interval below 1 is treated as 1 day.
                             dtx = dtx.AddDays(tskx.Interval)
                             Do
-                                If dtx >= tskx.PatternEndDate Or dtx >= tfinishdate Then Exit Do
+                                If dtx > tskx.PatternEndDate Or dtx > tfinishdate Then Exit Do
                                 If dtx >= ffinishdate And dtx <= tfinishdate Then
                                     ' A deleted exception whose OriginalDate equals this date
                                     ' removes the occurrence. The same check repeats in every
@@ -779,7 +779,7 @@ dcont:
                                 End If
                             Loop
 wpk:
-                            Do Until dtx >= tskx.PatternEndDate Or dtx >= tfinishdate
+                            Do Until dtx > tskx.PatternEndDate Or dtx > tfinishdate
                                 Do
                                     If dtx > tskx.PatternStartDate And dtx <= tskx.PatternEndDate Then
                                         ' A day is in the pattern when its bit is set in
@@ -830,14 +830,15 @@ enddte:
                             ' Monthly: each pass rewinds to day 1 and walks forward to DayOfMonth.
                             ' Take a pattern starting on the 20th with DayOfMonth 15: the first
                             ' result is the 15th of that same month, which is not after the start
-                            ' and is dropped. The next month's 15th is kept.
+                            ' and is dropped. The next month's 15th is kept. A DayOfMonth past the
+                            ' end of a month, such as 31 in April, falls on its last day.
                             dtx = tskx.PatternStartDate
-                            Do Until dtx >= tskx.PatternEndDate Or dtx >= tfinishdate
+                            Do Until dtx > tskx.PatternEndDate Or dtx > tfinishdate
                                 Do Until dtx.Day = 1
                                     dtx = dtx.AddDays(-1)
                                 Loop
                                 Do
-                                    If dtx.Day = tskx.DayOfMonth Then
+                                    If dtx.Day = tskx.DayOfMonth Or dtx.Day = DateTime.DaysInMonth(dtx.Year, dtx.Month) Then
                                         Exit Do
                                     Else
                                         dtx = dtx.AddDays(1)
@@ -867,13 +868,13 @@ econte:
                             Loop
                         ' Nth weekday of the month: counts days from day 1 whose bit is in the
                         ' mask and stops on the Instance-th one. For example, Instance 2 with the
-                        ' Tuesday bit (4) stops on the second Tuesday. counter1 is reset after
-                        ' each month.
+                        ' Tuesday bit (4) stops on the second Tuesday. Instance 5 is the last one,
+                        ' the fourth in a month with only four. counter1 is reset after each month.
                         Case 3
                             Dim counter1 As Integer
                             counter1 = 0
                             dtx = tskx.PatternStartDate
-                            Do Until dtx >= tskx.PatternEndDate Or dtx >= tfinishdate
+                            Do Until dtx.AddDays(1 - dtx.Day) > tskx.PatternEndDate Or dtx.AddDays(1 - dtx.Day) > tfinishdate
                                 Do Until dtx.Day = 1
                                     dtx = dtx.AddDays(-1)
                                 Loop
@@ -888,12 +889,14 @@ econte:
                                 For d = 1 To dang
                                     If bindays(dtx.DayOfWeek) And tskx.DayOfWeekMask Then
                                         counter1 += 1
+                                        dum = dtx
                                     End If
                                     If counter1 = tskx.Instance Then
                                         Exit For
                                     End If
                                     dtx = dtx.AddDays(1)
                                 Next
+                                If counter1 <> tskx.Instance Then dtx = dum
                                 If dtx > tskx.PatternStartDate And dtx <= tskx.PatternEndDate Then
                                     If dtx >= ffinishdate And dtx <= tfinishdate Then
                                         For d = 1 To tskx.Exceptions.Count
@@ -921,7 +924,7 @@ conte:
                         ' then day by day to DayOfMonth.
                         Case 5
                             dtx = tskx.PatternStartDate
-                            Do Until dtx >= tskx.PatternEndDate Or dtx >= tfinishdate
+                            Do Until dtx > tskx.PatternEndDate Or dtx > tfinishdate
                                 Do Until dtx.DayOfYear = 1
                                     dtx = dtx.AddDays(-1)
                                 Loop
@@ -970,9 +973,10 @@ debsa:
                         ' nth-weekday case.
                         Case 6
                             Dim counter As Integer
+                            Dim dum As Date
                             counter = 0
                             dtx = tskx.PatternStartDate
-                            Do Until dtx >= tskx.PatternEndDate Or dtx >= tfinishdate
+                            Do Until dtx.AddDays(1 - dtx.Day) > tskx.PatternEndDate Or dtx.AddDays(1 - dtx.Day) > tfinishdate
                                 Do Until dtx.DayOfYear = 1
                                     dtx = dtx.AddDays(-1)
                                 Loop
@@ -986,12 +990,14 @@ debsa:
                                 For d = 1 To DateTime.DaysInMonth(dtx.Year, dtx.Month)
                                     If bindays(dtx.DayOfWeek) And tskx.DayOfWeekMask Then
                                         counter += 1
+                                        dum = dtx
                                     End If
                                     If counter = tskx.Instance Then
                                         Exit For
                                     End If
                                     dtx = dtx.AddDays(1)
                                 Next
+                                If counter <> tskx.Instance Then dtx = dum
                                 If dtx > tskx.PatternStartDate And dtx <= tskx.PatternEndDate Then
                                     If dtx >= ffinishdate And dtx <= tfinishdate Then
                                         For d = 1 To tskx.Exceptions.Count

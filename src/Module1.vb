@@ -1159,14 +1159,15 @@ expst:
                 tname &= cname
                 sdate = msppPrj.gettaskstartdate(c)
                 edate = msppPrj.gettaskenddate(c)
-                ' A row with neither date is skipped. A row with only an end date uses that date
-                ' as the start too.
+                ' A row with neither date is skipped. A row with only one date uses it as both the
+                ' start and the end.
                 If sdate = "" Then
                     If edate = "" Then
                         GoTo skiptsk
                     End If
                     sdate = edate
                 End If
+                If edate = "" Then edate = sdate
                 pcnt = msppPrj.getpercentcomplete(c)
                 If pcnt < 0 Or pcnt > 100 Then
                     pcnt = 0

@@ -823,9 +823,6 @@ enddte:
                                     dtx = dtx.AddDays(tskx.Interval * 7)
                                 End If
                             Loop
-                            '************************************************************************
-                            '* STEP 4.4: Repeat an event monthly                                    *
-                            '************************************************************************
                         Case 2
                             ' Monthly: each pass rewinds to day 1 and walks forward to DayOfMonth.
                             ' Take a pattern starting on the 20th with DayOfMonth 15: the first

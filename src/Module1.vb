@@ -82,7 +82,6 @@ Module Module1
         Dim tsk As Boolean
         Dim completednotdue As Boolean
         Dim hascomp As Boolean
-        Dim splg As Boolean
         Dim c As Integer
         Dim d As Integer
         Dim rfcnt As Integer = 1
@@ -90,7 +89,6 @@ Module Module1
         Dim rxi As Integer
         Dim tskx As Outlook.RecurrencePattern
         Dim dtx As Date
-        Dim intcmp As Integer
         Dim tskstrt As Date
         Dim tskend As Date
         Dim enddt As Date
@@ -116,7 +114,6 @@ Module Module1
         Dim tksin As Boolean
         Dim newfunc As Boolean
         Dim fdstring As Boolean
-        Dim fol1 As String
         Dim found As String
         Dim tmplatea As String
         Dim tday As String
@@ -152,7 +149,6 @@ Module Module1
         tksin = True
         dupe = False
         Dim shortn As Boolean = False
-        splg = False
         hascomp = False
         completednotdue = False
         optf = False
@@ -203,7 +199,7 @@ Module Module1
             callfrom = callfrom.Substring(2)
             ' The two-digit column number goes through newcol before getcelltext uses it. For
             ' example, "03" reads column 8.
-            nwcl1 = CInt(newcol(CInt(Left(callfrom, 2))))
+            nwcl1 = newcol(CInt(Left(callfrom, 2)))
             splitin = callfrom.Substring(3).ToCharArray
             sort = ""
             ' Builds the path for GetObject from the rest of the argument, leaving out
@@ -264,8 +260,7 @@ pickf:
 ggo:
         ' An empty folder sends the user back to the picker rather than opening an empty chart.
         If Folder.Items.Count < 1 Then
-            fol1 = "The selected folder contains no items."
-            MsgBox(fol1, MsgBoxStyle.Information, "Error")
+            MsgBox("The selected folder contains no items.", MsgBoxStyle.Information, "Error")
             GoTo pickf
         End If
         ' Outlook item class 48 is a task item and 26 is an appointment item. The folder must hold
@@ -276,8 +271,7 @@ ggo:
                 If Folder.Items(c).class = 48 Then d = d + 1
             Next
             If d <> 0 Then GoTo fgood
-            fol1 = "No tasks were found in the chosen folder."
-            MsgBox(fol1, MsgBoxStyle.Information, "Error")
+            MsgBox("No tasks were found in the chosen folder.", MsgBoxStyle.Information, "Error")
             GoTo pickf
         End If
         d = 0
@@ -285,8 +279,7 @@ ggo:
             If Folder.Items(c).class = 26 Then d = d + 1
         Next
         If d = 0 Then
-            fol1 = "No calendar appointments were found in the chosen folder."
-            MsgBox(fol1, MsgBoxStyle.Information, "Error")
+            MsgBox("No calendar appointments were found in the chosen folder.", MsgBoxStyle.Information, "Error")
             GoTo pickf
         End If
 fgood:
@@ -350,7 +343,7 @@ fgood:
                 ' the one compared. The checks go year, then month, then day, so the time of day
                 ' is ignored.
                 If nstrtdate Then
-                    If tskstrt.Year = CDbl("4501") Then
+                    If tskstrt.Year = 4501 Then
                         If tskend.Year < ffinishdate.Year Then
                             tsk = True
                         End If
@@ -361,7 +354,7 @@ fgood:
                             tsk = True
                         End If
                     End If
-                    If tskstrt.Year <> CDbl("4501") Then
+                    If tskstrt.Year <> 4501 Then
                         If tskstrt.Year < ffinishdate.Year Then
                             tsk = True
                         End If
@@ -521,8 +514,7 @@ fgood:
                     If tskend.Year = enddt.Year And tskend.Month > enddt.Month Then enddt = tskend
                     If tskend.Year = enddt.Year And tskend.Month = enddt.Month And tskend.Day > enddt.Day Then enddt = tskend
                 End If
-                intcmp = task.PercentComplete
-                msppPrj.setpercentcomplete(milcnt, intcmp)
+                msppPrj.setpercentcomplete(milcnt, task.PercentComplete)
                 msppPrj.setstatusmessage("Reading Task: " & CStr(milcnt))
                 msppPrj.sortsymbols(milcnt)
                 milcnt += 1
@@ -711,7 +703,6 @@ Middle:
         ' between the from and to dates, each on its own row.
         If newfunc Then
             For Each aptt In Folder.Items
-                sort = aptt.Subject & vbCrLf
                 milcnt = 1
                 ' rx restarts with two empty slots for each item. Each found date goes into slot
                 ' milcnt − 1 after the array grows to milcnt, so one trailing slot always keeps
@@ -760,8 +751,7 @@ Middle:
                                 End If
 dcont:
                                 If tskx.Interval < 1 Then
-                                    intcmp = 1
-                                    dtx = dtx.AddDays(intcmp)
+                                    dtx = dtx.AddDays(1)
                                 Else
                                     dtx = dtx.AddDays(tskx.Interval)
                                 End If
@@ -817,8 +807,7 @@ enddte:
                                     Loop
                                 End If
                                 If tskx.Interval < 1 Then
-                                    intcmp = 1
-                                    dtx = dtx.AddDays(intcmp * 7)
+                                    dtx = dtx.AddDays(7)
                                 Else
                                     dtx = dtx.AddDays(tskx.Interval * 7)
                                 End If
@@ -857,8 +846,7 @@ enddte:
                                 End If
 econte:
                                 If tskx.Interval < 1 Then
-                                    intcmp = 1
-                                    dtx = dtx.AddMonths(intcmp)
+                                    dtx = dtx.AddMonths(1)
                                 Else
                                     dtx = dtx.AddMonths(tskx.Interval)
                                 End If
@@ -875,15 +863,9 @@ econte:
                                 Do Until dtx.Day = 1
                                     dtx = dtx.AddDays(-1)
                                 Loop
-                                Dim mon As Integer
-                                Dim yearad As Integer
                                 Dim dum As Date
-                                Dim dang As Integer
-                                mon = dtx.Month
-                                yearad = dtx.Year
                                 dum = dtx.Date
-                                dang = DateTime.DaysInMonth(yearad, mon)
-                                For d = 1 To dang
+                                For d = 1 To DateTime.DaysInMonth(dtx.Year, dtx.Month)
                                     If bindays(dtx.DayOfWeek) And tskx.DayOfWeekMask Then
                                         counter1 += 1
                                         dum = dtx
@@ -910,8 +892,7 @@ econte:
                                 End If
 conte:
                                 If tskx.Interval < 1 Then
-                                    intcmp = 1
-                                    dtx = dtx.AddMonths(intcmp)
+                                    dtx = dtx.AddMonths(1)
                                 Else
                                     dtx = dtx.AddMonths(tskx.Interval)
                                 End If
@@ -960,8 +941,7 @@ conte:
 debsa:
                                 ' A missing interval steps 12 months.
                                 If tskx.Interval < 1 Then
-                                    intcmp = 12
-                                    dtx = dtx.AddMonths(intcmp)
+                                    dtx = dtx.AddMonths(12)
                                 Else
                                     dtx = dtx.AddMonths(tskx.Interval)
                                 End If
@@ -1011,19 +991,13 @@ debsa:
                                 End If
 debdone:
                                 If tskx.Interval < 1 Then
-                                    intcmp = 1
-                                    dtx = dtx.AddMonths(intcmp)
+                                    dtx = dtx.AddMonths(1)
                                 Else
                                     dtx = dtx.AddMonths(tskx.Interval)
                                 End If
                                 counter = 0
                             Loop
                     End Select
-                    If rx.Length > 0 Then
-                        For d = 0 To rx.Length - 1
-                            sort = sort & rx(d) & vbCrLf
-                        Next
-                    End If
                     If rx.Length > 0 Then
                         ' Occurrences are appended below the last used row, and the final sort
                         ' orders all rows.
@@ -1144,7 +1118,7 @@ expst:
             ' lvls holds the latest name seen at each outline level (indexes 0 to 19), so each
             ' row's name gets its ancestors as a prefix. For example, a level-3 row "Tests" under
             ' "Build" and "Phase A" becomes "Build : Phase A : Tests".
-            lvls = Array.CreateInstance(GetType(String), 20)
+            ReDim lvls(19)
             For c = 1 To numlines
                 tname = ""
                 lvl = msppPrj.getoutlinelevelstring(c)
@@ -1212,11 +1186,7 @@ badstart:
         End If
         MsgBox(found, MsgBoxStyle.MsgBoxSetForeground, "Error")
         Exit Sub
-' Reads the error details but shows nothing; the Sub ends here.
+' Ends the run without a message.
 Cont:
-        Dim errcode As String
-        Dim errdesc As String
-        errcode = Err.Source
-        errdesc = Err.Description
     End Sub
 End Module

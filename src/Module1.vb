@@ -13,19 +13,19 @@ Module Module1
     Public Function bindays(ByVal d) As Object
         Dim a As Integer
         Select Case d
-            Case 0
+            Case DayOfWeek.Sunday
                 a = 1
-            Case 1
+            Case DayOfWeek.Monday
                 a = 2
-            Case 2
+            Case DayOfWeek.Tuesday
                 a = 4
-            Case 3
+            Case DayOfWeek.Wednesday
                 a = 8
-            Case 4
+            Case DayOfWeek.Thursday
                 a = 16
-            Case 5
+            Case DayOfWeek.Friday
                 a = 32
-            Case 6
+            Case DayOfWeek.Saturday
                 a = 64
         End Select
         Return a

@@ -98,22 +98,22 @@ Module Module1
         Dim sort As String
         Dim task As Object
         Dim aptt As Object
-        Dim MarkComp As Boolean
-        Dim noshading As Boolean
-        Dim nstrtdate As Boolean
+        Dim completedonly As Boolean
+        Dim incompleteonly As Boolean
+        Dim startfilter As Boolean
         Dim ffinishdate As Date
         Dim tfinishdate As Date
         Dim nwcl1 As Integer
         Dim callfrom As String
-        Dim optf As Boolean
-        Dim dupe As Boolean
-        Dim splgint As Integer
+        Dim calendarmode As Boolean
+        Dim defaultfolder As Boolean
+        Dim templateloaded As Integer
         Dim asuff As String
         Dim arcount As Integer
         Dim splitin() As Char
-        Dim tksin As Boolean
-        Dim newfunc As Boolean
-        Dim fdstring As Boolean
+        Dim nooption As Boolean
+        Dim appointments As Boolean
+        Dim currentfolder As Boolean
         Dim found As String
         Dim tmplatea As String
         Dim tday As String
@@ -139,19 +139,19 @@ Module Module1
         Dim cname As String
         Dim sdate As String
         Dim edate As String
-        MarkComp = False
-        noshading = False
-        nstrtdate = False
-        newfunc = False
-        fdstring = False
-        ' tksin stays True only when no recognised option was given. The run then ends at the
+        completedonly = False
+        incompleteonly = False
+        startfilter = False
+        appointments = False
+        currentfolder = False
+        ' nooption stays True only when no recognised option was given. The run then ends at the
         ' check below without doing anything.
-        tksin = True
-        dupe = False
-        Dim shortn As Boolean = False
+        nooption = True
+        defaultfolder = False
+        Dim outlinenames As Boolean = False
         hascomp = False
         completednotdue = False
-        optf = False
+        calendarmode = False
         ' The handler is installed before the arguments are parsed, so a malformed date in them (a
         ' CDate failure) is also caught.
         On Error GoTo badstart
@@ -159,20 +159,20 @@ Module Module1
         ' "/d" skips the folder picker and uses the default Tasks or Calendar folder. Substring(3)
         ' drops the two flag characters plus one separator.
         If Left(callfrom, 2) = "/d" Then
-            dupe = True
+            defaultfolder = True
             callfrom = callfrom.Substring(3)
         End If
         If Left(callfrom, 4) = "opt1" Then
-            MarkComp = True
-            tksin = False
+            completedonly = True
+            nooption = False
         End If
         If Left(callfrom, 4) = "opt2" Then
-            noshading = True
-            tksin = False
+            incompleteonly = True
+            nooption = False
         End If
         If Left(callfrom, 4) = "opt3" Then
-            nstrtdate = True
-            tksin = False
+            startfilter = True
+            nooption = False
             ' The last 10 characters of the argument are read as the cut-off date. Tasks that
             ' start before it are skipped, or tasks due before it when they have no start date.
             ffinishdate = CDate(Right(callfrom, 10))
@@ -184,8 +184,8 @@ Module Module1
             tmplatea = Right(callfrom, 21)
             ffinishdate = CDate(Left(tmplatea, 10))
             tfinishdate = CDate(Right(tmplatea, 10))
-            newfunc = True
-            tksin = False
+            appointments = True
+            nooption = False
         End If
         If Left(callfrom, 4) = "opt5" Then
             ' After "opt5" the layout is: one separator, a name-mode letter (S for outline names),
@@ -193,9 +193,9 @@ Module Module1
             callfrom = callfrom.Substring(5)
             asuff = Left(callfrom, 1)
             If UCase(asuff) = "S" Then
-                shortn = True
+                outlinenames = True
             End If
-            tksin = False
+            nooption = False
             callfrom = callfrom.Substring(2)
             ' The two-digit column number goes through newcol before getcelltext uses it. For
             ' example, "03" reads column 8.
@@ -214,31 +214,31 @@ Module Module1
             GoTo expst
         End If
         If Left(callfrom, 4) = "opt6" Then
-            fdstring = True
-            tksin = False
+            currentfolder = True
+            nooption = False
             ' In opt6 the first character after the first six chooses calendar mode when it is C.
             ' The dates then come from the last 21 characters, as for opt4.
             If UCase(Mid(callfrom, 7, 1)) = "C" Then
-                optf = True
+                calendarmode = True
             End If
         End If
-        If fdstring Then
+        If currentfolder Then
             nms = appPrj.GetNamespace("MAPI")
-            tksin = False
+            nooption = False
             ' Uses the folder shown in Outlook's active window instead of asking. ActiveExplorer
             ' is Nothing when no explorer window is open. The next line then raises error 91,
             ' which the handler ends without a message.
             expl = appPrj.ActiveExplorer
             Folder = expl.currentfolder
-            If optf Then
-                newfunc = True
+            If calendarmode Then
+                appointments = True
                 tmplatea = Right(callfrom, 21)
                 ffinishdate = CDate(Left(tmplatea, 10))
                 tfinishdate = CDate(Right(tmplatea, 10))
             End If
             GoTo ggo
         End If
-        If tksin = True Then
+        If nooption = True Then
             Exit Sub
         End If
         ' Replaces the instance created at declaration. The opt6 path never reaches here and keeps
@@ -247,13 +247,13 @@ Module Module1
         nms = appPrj.GetNamespace("MAPI")
 pickf:
         ' Loop target: every "nothing suitable found" check below comes back here to choose again.
-        If dupe = False Then
+        If defaultfolder = False Then
             Folder = nms.PickFolder()
         Else
-            If newfunc = False Then
+            If appointments = False Then
                 Folder = nms.GetDefaultFolder(13)
             End If
-            If newfunc Then
+            If appointments Then
                 Folder = nms.GetDefaultFolder(9)
             End If
         End If
@@ -265,7 +265,7 @@ ggo:
         End If
         ' Outlook item class 48 is a task item and 26 is an appointment item. The folder must hold
         ' at least one item of the kind being imported.
-        If newfunc = False Then
+        If appointments = False Then
             d = 0
             For c = 1 To Folder.Items.Count
                 If Folder.Items(c).class = 48 Then d = d + 1
@@ -285,11 +285,11 @@ ggo:
 fgood:
         msppPrj = CreateObject("Milestones", "")
         msppPrj.Activate()
-        ' splgint is 0 only while the template loads. This lets the handler report a type-mismatch
-        ' error (13) from this call as a missing template instead of a generic error.
-        splgint = 0
+        ' templateloaded is 0 only while the template loads. This lets the handler report a
+        ' type-mismatch error (13) from this call as a missing template instead of a generic error.
+        templateloaded = 0
         msppPrj.template("olimport.mtp")
-        splgint = 1
+        templateloaded = 1
         msppPrj.use20columns()
         msppPrj.refresh()
         ' The chart's date format code sets the order of every date string built below: "0" is
@@ -309,7 +309,7 @@ fgood:
                 enddt = CDate("1900/1/1")
         End Select
 
-        If newfunc Then GoTo newst
+        If appointments Then GoTo newst
         msppPrj.setstatusmessage("Importing Tasks...")
         milcnt = 1
         ' tsk marks the current task to be skipped and is reset for each item.
@@ -322,7 +322,7 @@ fgood:
                 tskend = task.DueDate
                 ' With opt1, only tasks that are both marked complete (status 2) and at 100
                 ' percent are kept.
-                If MarkComp Then
+                If completedonly Then
                     If task.Status <> 2 Then
                         tsk = True
                     End If
@@ -331,7 +331,7 @@ fgood:
                     End If
                 End If
                 ' With opt2, tasks that are complete by either measure are left out.
-                If noshading Then
+                If incompleteonly Then
                     If task.Status = 2 Then
                         tsk = True
                     End If
@@ -342,7 +342,7 @@ fgood:
                 ' Year 4501 is Outlook's value for "no date", so an empty start makes the due date
                 ' the one compared. The checks go year, then month, then day, so the time of day
                 ' is ignored.
-                If nstrtdate Then
+                If startfilter Then
                     If tskstrt.Year = 4501 Then
                         If tskend.Year < ffinishdate.Year Then
                             tsk = True
@@ -440,7 +440,7 @@ fgood:
                             If task.DateCompleted > task.DueDate Then
                                 msppPrj.addsymbol(milcnt, strt, 2, 4, 2)
                                 msppPrj.addsymbol(milcnt, tcstr, 8)
-                                If MarkComp Then
+                                If completedonly Then
                                     msppPrj.setsymbolproperty(milcnt, 1, "symbolnotes", "Owner: " & task.Owner & vbCrLf & "Total Work: " & task.TotalWork & vbCrLf & "Actual Work: " & task.ActualWork & vbCrLf & "Billing Info: " & task.BillingInformation & vbCrLf)
                                 Else
                                     msppPrj.setsymbolproperty(milcnt, 1, "symbolnotes", task.Body)
@@ -449,7 +449,7 @@ fgood:
                             If task.DateCompleted < task.DueDate Then
                                 msppPrj.addsymbol(milcnt, tcstr, 8, 4, 2)
                                 msppPrj.addsymbol(milcnt, strt, 2)
-                                If MarkComp Then
+                                If completedonly Then
                                     msppPrj.setsymbolproperty(milcnt, 2, "symbolnotes", "Owner: " & task.Owner & vbCrLf & "Total Work: " & task.TotalWork & vbCrLf & "Actual Work: " & task.ActualWork & vbCrLf & "Billing Info: " & task.BillingInformation & vbCrLf)
                                 Else
                                     msppPrj.setsymbolproperty(milcnt, 2, "symbolnotes", task.Body)
@@ -457,7 +457,7 @@ fgood:
                             End If
                         Else
                             msppPrj.addsymbol(milcnt, strt, 2)
-                            If MarkComp Then
+                            If completedonly Then
                                 msppPrj.setsymbolproperty(milcnt, 1, "symbolnotes", "Owner: " & task.Owner & vbCrLf & "Total Work: " & task.TotalWork & vbCrLf & "Actual Work: " & task.ActualWork & vbCrLf & "Billing Info: " & task.BillingInformation & vbCrLf)
                             Else
                                 msppPrj.setsymbolproperty(milcnt, 1, "symbolnotes", task.Body)
@@ -468,7 +468,7 @@ fgood:
                             msppPrj.addsymbol(milcnt, tcstr, 8, 4, 3)
                             msppPrj.addsymbol(milcnt, fin, 1, 1, 3)
                             msppPrj.addsymbol(milcnt, strt, 2)
-                            If MarkComp Then
+                            If completedonly Then
                                 msppPrj.setsymbolproperty(milcnt, 3, "symbolnotes", "Owner: " & task.Owner & vbCrLf & "Total Work: " & task.TotalWork & vbCrLf & "Actual Work: " & task.ActualWork & vbCrLf & "Billing Info: " & task.BillingInformation & vbCrLf)
                             Else
                                 msppPrj.setsymbolproperty(milcnt, 3, "symbolnotes", task.Body)
@@ -479,7 +479,7 @@ fgood:
                             msppPrj.addsymbol(milcnt, fin, 1, 1, 3)
                             msppPrj.addsymbol(milcnt, tcstr, 8, 4, 3)
                             msppPrj.addsymbol(milcnt, strt, 2)
-                            If MarkComp Then
+                            If completedonly Then
                                 msppPrj.setsymbolproperty(milcnt, 3, "symbolnotes", "Owner: " & task.Owner & vbCrLf & "Total Work: " & task.TotalWork & vbCrLf & "Actual Work: " & task.ActualWork & vbCrLf & "Billing Info: " & task.BillingInformation & vbCrLf)
                             Else
                                 msppPrj.setsymbolproperty(milcnt, 3, "symbolnotes", task.Body)
@@ -489,7 +489,7 @@ fgood:
                             msppPrj.addsymbol(milcnt, fin, 1, 1, 2)
                             msppPrj.addsymbol(milcnt, strt, 2, 4, 3)
                             msppPrj.addsymbol(milcnt, tcstr, 8)
-                            If MarkComp Then
+                            If completedonly Then
                                 msppPrj.setsymbolproperty(milcnt, 2, "symbolnotes", "Owner: " & task.Owner & vbCrLf & "Total Work: " & task.TotalWork & vbCrLf & "Actual Work: " & task.ActualWork & vbCrLf & "Billing Info: " & task.BillingInformation & vbCrLf)
                             Else
                                 msppPrj.setsymbolproperty(milcnt, 2, "symbolnotes", task.Body)
@@ -498,7 +498,7 @@ fgood:
                     Else
                         msppPrj.addsymbol(milcnt, fin, 1, 1, 2)
                         msppPrj.addsymbol(milcnt, strt, 2)
-                        If MarkComp Then
+                        If completedonly Then
                             msppPrj.setsymbolproperty(milcnt, 2, "symbolnotes", "Owner: " & task.Owner & vbCrLf & "Total Work: " & task.TotalWork & vbCrLf & "Actual Work: " & task.ActualWork & vbCrLf & "Billing Info: " & task.BillingInformation & vbCrLf)
                         Else
                             msppPrj.setsymbolproperty(milcnt, 2, "symbolnotes", task.Body)
@@ -621,7 +621,7 @@ newst:
 Middle:
         ' Fixes the range in task mode. With no dated tasks, the range becomes two months ending
         ' two months after the chart's current date.
-        If Not newfunc Then
+        If Not appointments Then
             If enddt.Year = 1900 Then
                 newdate = msppPrj.getcurrentdate
                 enddt = newdate.AddMonths(2)
@@ -657,7 +657,7 @@ Middle:
                 End If
             End If
         End If
-        If newfunc Then
+        If appointments Then
             ' The DayOfYear difference picks the heading detail. Under 2 days gives hourly
             ' headings, under 15 daily, under 80 two levels of daily headings, and under 180
             ' weekly. Longer spans keep the template headings. A span across a year end can give a
@@ -701,7 +701,7 @@ Middle:
         msppPrj.setstartandenddates(strt, fin)
         ' Second pass over the appointments: expands each recurring pattern into occurrences
         ' between the from and to dates, each on its own row.
-        If newfunc Then
+        If appointments Then
             For Each aptt In Folder.Items
                 milcnt = 1
                 ' rx restarts with two empty slots for each item. Each found date goes into slot
@@ -1064,7 +1064,7 @@ debdone:
         End If
         msppPrj.refresh()
         msppPrj.sorttasksbycolumn(1, 2, 3, 0, 0, 0, 0)
-        If newfunc Then
+        If appointments Then
             msppPrj.setmiscproperty("hidetimeinsmartcols", 0)
             msppPrj.setmiscproperty("hideyearsinsmartcols", 1)
         End If
@@ -1076,9 +1076,9 @@ debdone:
 ' Export flow: the chart document is opened by path with GetObject. Its rows are written as new
 ' Outlook task items (item type 3) in a picked folder.
 expst:
-        ' splgint is 1, so a type mismatch in this flow is reported with its own number and
+        ' templateloaded is 1, so a type mismatch in this flow is reported with its own number and
         ' description.
-        splgint = 1
+        templateloaded = 1
         appPrj = CreateObject("Outlook.application", "")
         nms = appPrj.GetNamespace("MAPI")
         Folder = nms.PickFolder()
@@ -1087,7 +1087,7 @@ expst:
         msppPrj.refresh()
         msppPrj.setstatusmessage("Initializing...")
         numlines = msppPrj.getnumberoflines
-        If Not shortn Then
+        If Not outlinenames Then
             For c = 1 To numlines
                 numsym = msppPrj.getnumberofsymbolsinlinestring(c)
                 ' Rows with no symbols are not exported in this mode.
@@ -1114,7 +1114,7 @@ expst:
                 End If
                 msppPrj.setstatusmessage("Reading Task: " & CStr(c))
             Next
-        ElseIf shortn Then
+        ElseIf outlinenames Then
             ' lvls holds the latest name seen at each outline level (indexes 0 to 19), so each
             ' row's name gets its ancestors as a prefix. For example, a level-3 row "Tests" under
             ' "Build" and "Phase A" becomes "Build : Phase A : Tests".
@@ -1170,13 +1170,13 @@ badstart:
         End If
         ' Error 429 is the runtime error for failing to create an ActiveX object, so it is
         ' reported as Outlook missing. A type mismatch (13) is reported as a missing template only
-        ' while splgint is 0.
+        ' while templateloaded is 0.
         If Err.Number = 287 Then
             found = "Milestones was unable to gain access to Outlook." & vbCrLf & "You must allow access when prompted by Outlook in order to import tasks."
         ElseIf Err.Number = 429 Then
             found = "Milestones was unable to complete the import process." & vbCrLf & "Make sure that Microsoft Outlook v.2002 or later is installed on this machine."
         ElseIf Err.Number = 13 Then
-            If splgint = 0 Then
+            If templateloaded = 0 Then
                 found = "Milestones was unable to load the required template." & vbCrLf & "Make sure that the default folder for Standard Templates contains 'olimport.mtp'" & vbCrLf & vbCrLf & "The settings for default folders can be found in Tools|Options|Folders," & vbCrLf & "and olimport.mtp is in the ...\MIVARA\Milestones Professional 2006\StandardTemplates folder."
             Else
                 found = "Error # " & Str(Err.Number) & " was generated by " & Err.Source & vbCrLf & Err.Description

@@ -75,11 +75,11 @@ Module Module1
         Dim nms As Outlook.NameSpace
         Dim expl As Object
         Dim msppPrj As Object
-        Dim findstr As String
+        Dim datefmt As String
         Dim strt As String
         Dim fin As String
         Dim tcstr As String
-        Dim tsk As Boolean
+        Dim skipitem As Boolean
         Dim completednotdue As Boolean
         Dim hascomp As Boolean
         Dim c As Integer
@@ -87,7 +87,7 @@ Module Module1
         Dim rfcnt As Integer = 1
         Dim rx(1) As Date
         Dim rxi As Integer
-        Dim tskx As Outlook.RecurrencePattern
+        Dim pattern As Outlook.RecurrencePattern
         Dim dtx As Date
         Dim tskstrt As Date
         Dim tskend As Date
@@ -95,27 +95,27 @@ Module Module1
         Dim strtdt As Date
         Dim newdate As Date
         Dim apend As Date
-        Dim sort As String
+        Dim docpath As String
         Dim task As Object
         Dim aptt As Object
         Dim completedonly As Boolean
         Dim incompleteonly As Boolean
         Dim startfilter As Boolean
-        Dim ffinishdate As Date
-        Dim tfinishdate As Date
-        Dim nwcl1 As Integer
+        Dim fromdate As Date
+        Dim todate As Date
+        Dim namecol As Integer
         Dim callfrom As String
         Dim calendarmode As Boolean
         Dim defaultfolder As Boolean
         Dim templateloaded As Integer
-        Dim asuff As String
+        Dim namemode As String
         Dim arcount As Integer
         Dim splitin() As Char
         Dim nooption As Boolean
         Dim appointments As Boolean
         Dim currentfolder As Boolean
-        Dim found As String
-        Dim tmplatea As String
+        Dim errmsg As String
+        Dim daterange As String
         Dim tday As String
         Dim tmnth As String
         Dim tyear As String
@@ -175,15 +175,15 @@ Module Module1
             nooption = False
             ' The last 10 characters of the argument are read as the cut-off date. Tasks that
             ' start before it are skipped, or tasks due before it when they have no start date.
-            ffinishdate = CDate(Right(callfrom, 10))
+            fromdate = CDate(Right(callfrom, 10))
         End If
         If Left(callfrom, 4) = "opt4" Then
             ' The last 21 characters hold two 10-character dates with one separator between them:
             ' the from-date first and the to-date last. This option switches to appointment
             ' import.
-            tmplatea = Right(callfrom, 21)
-            ffinishdate = CDate(Left(tmplatea, 10))
-            tfinishdate = CDate(Right(tmplatea, 10))
+            daterange = Right(callfrom, 21)
+            fromdate = CDate(Left(daterange, 10))
+            todate = CDate(Right(daterange, 10))
             appointments = True
             nooption = False
         End If
@@ -191,22 +191,22 @@ Module Module1
             ' After "opt5" the layout is: one separator, a name-mode letter (S for outline names),
             ' a separator, a two-digit column number, a separator, then the document path.
             callfrom = callfrom.Substring(5)
-            asuff = Left(callfrom, 1)
-            If UCase(asuff) = "S" Then
+            namemode = Left(callfrom, 1)
+            If UCase(namemode) = "S" Then
                 outlinenames = True
             End If
             nooption = False
             callfrom = callfrom.Substring(2)
             ' The two-digit column number goes through newcol before getcelltext uses it. For
             ' example, "03" reads column 8.
-            nwcl1 = newcol(CInt(Left(callfrom, 2)))
+            namecol = newcol(CInt(Left(callfrom, 2)))
             splitin = callfrom.Substring(3).ToCharArray
-            sort = ""
+            docpath = ""
             ' Builds the path for GetObject from the rest of the argument, leaving out
             ' double-quote characters.
             For arcount = 1 To splitin.Length
                 If splitin(arcount) <> """" Then
-                    sort = sort & splitin(arcount)
+                    docpath = docpath & splitin(arcount)
                 Else
                     arcount += 1
                 End If
@@ -232,9 +232,9 @@ Module Module1
             Folder = expl.currentfolder
             If calendarmode Then
                 appointments = True
-                tmplatea = Right(callfrom, 21)
-                ffinishdate = CDate(Left(tmplatea, 10))
-                tfinishdate = CDate(Right(tmplatea, 10))
+                daterange = Right(callfrom, 21)
+                fromdate = CDate(Left(daterange, 10))
+                todate = CDate(Right(daterange, 10))
             End If
             GoTo ggo
         End If
@@ -296,8 +296,8 @@ fgood:
         ' month/day/year, "1" is day/month/year and "2" is year/month/day. strtdt and enddt start
         ' at opposite extremes so the first dated task replaces both. Years 2099 and 1900 later
         ' mean that no dated task was found.
-        findstr = msppPrj.GetMilestonesDateFormatString
-        Select Case findstr
+        datefmt = msppPrj.GetMilestonesDateFormatString
+        Select Case datefmt
             Case "0"
                 strtdt = CDate("12/31/2099")
                 enddt = CDate("1/1/1900")
@@ -312,11 +312,11 @@ fgood:
         If appointments Then GoTo newst
         msppPrj.setstatusmessage("Importing Tasks...")
         milcnt = 1
-        ' tsk marks the current task to be skipped and is reset for each item.
+        ' skipitem marks the current task to be skipped and is reset for each item.
         For Each task In Folder.Items
             hascomp = False
             completednotdue = False
-            tsk = False
+            skipitem = False
             If task.Class = 48 Then
                 tskstrt = task.StartDate
                 tskend = task.DueDate
@@ -324,19 +324,19 @@ fgood:
                 ' percent are kept.
                 If completedonly Then
                     If task.Status <> 2 Then
-                        tsk = True
+                        skipitem = True
                     End If
                     If task.PercentComplete <> 100 Then
-                        tsk = True
+                        skipitem = True
                     End If
                 End If
                 ' With opt2, tasks that are complete by either measure are left out.
                 If incompleteonly Then
                     If task.Status = 2 Then
-                        tsk = True
+                        skipitem = True
                     End If
                     If task.PercentComplete = 100 Then
-                        tsk = True
+                        skipitem = True
                     End If
                 End If
                 ' Year 4501 is Outlook's value for "no date", so an empty start makes the due date
@@ -344,29 +344,29 @@ fgood:
                 ' is ignored.
                 If startfilter Then
                     If tskstrt.Year = 4501 Then
-                        If tskend.Year < ffinishdate.Year Then
-                            tsk = True
+                        If tskend.Year < fromdate.Year Then
+                            skipitem = True
                         End If
-                        If tskend.Year = ffinishdate.Year And tskend.Month < ffinishdate.Month Then
-                            tsk = True
+                        If tskend.Year = fromdate.Year And tskend.Month < fromdate.Month Then
+                            skipitem = True
                         End If
-                        If tskend.Year = ffinishdate.Year And tskend.Month = ffinishdate.Month And tskend.Day < ffinishdate.Day Then
-                            tsk = True
+                        If tskend.Year = fromdate.Year And tskend.Month = fromdate.Month And tskend.Day < fromdate.Day Then
+                            skipitem = True
                         End If
                     End If
                     If tskstrt.Year <> 4501 Then
-                        If tskstrt.Year < ffinishdate.Year Then
-                            tsk = True
+                        If tskstrt.Year < fromdate.Year Then
+                            skipitem = True
                         End If
-                        If tskstrt.Year = ffinishdate.Year And tskstrt.Month < ffinishdate.Month Then
-                            tsk = True
+                        If tskstrt.Year = fromdate.Year And tskstrt.Month < fromdate.Month Then
+                            skipitem = True
                         End If
-                        If tskstrt.Year = ffinishdate.Year And tskstrt.Month = ffinishdate.Month And tskstrt.Day < ffinishdate.Day Then
-                            tsk = True
+                        If tskstrt.Year = fromdate.Year And tskstrt.Month = fromdate.Month And tskstrt.Day < fromdate.Day Then
+                            skipitem = True
                         End If
                     End If
                 End If
-                If tsk Then
+                If skipitem Then
                     Continue For
                 End If
                 ' Maps Outlook importance (0 low, 1 normal, 2 high) to the chart's priority codes
@@ -406,7 +406,7 @@ fgood:
                 strt = tyear & "/" & tmnth & "/" & tday
                 fin = tsmnth & "/" & tsday & "/" & tsyear
                 tcstr = tcmnth & "/" & tcday & "/" & tcyear
-                Select Case findstr
+                Select Case datefmt
                     Case "0"
                         strt = tmnth & "/" & tday & "/" & tyear
                         fin = tsmnth & "/" & tsday & "/" & tsyear
@@ -544,31 +544,31 @@ newst:
         msppPrj.refresh()
         milcnt = 1
         For Each aptt In Folder.Items
-            tsk = False
+            skipitem = False
             If aptt.Class = 26 Then
                 tskstrt = aptt.Start
                 tskend = aptt.End
                 ' Keeps an appointment only if it starts on or after the from-date and ends on or
                 ' before the to-date, compared by calendar day.
-                If tskstrt.Year < ffinishdate.Year Then
-                    tsk = True
+                If tskstrt.Year < fromdate.Year Then
+                    skipitem = True
                 End If
-                If tskstrt.Year = ffinishdate.Year And tskstrt.Month < ffinishdate.Month Then
-                    tsk = True
+                If tskstrt.Year = fromdate.Year And tskstrt.Month < fromdate.Month Then
+                    skipitem = True
                 End If
-                If tskstrt.Year = ffinishdate.Year And tskstrt.Month = ffinishdate.Month And tskstrt.Day < ffinishdate.Day Then
-                    tsk = True
+                If tskstrt.Year = fromdate.Year And tskstrt.Month = fromdate.Month And tskstrt.Day < fromdate.Day Then
+                    skipitem = True
                 End If
-                If tskend.Year > tfinishdate.Year Then
-                    tsk = True
+                If tskend.Year > todate.Year Then
+                    skipitem = True
                 End If
-                If tskend.Year = tfinishdate.Year And tskend.Month > tfinishdate.Month Then
-                    tsk = True
+                If tskend.Year = todate.Year And tskend.Month > todate.Month Then
+                    skipitem = True
                 End If
-                If tskend.Year = tfinishdate.Year And tskend.Month = tfinishdate.Month And tskend.Day > tfinishdate.Day Then
-                    tsk = True
+                If tskend.Year = todate.Year And tskend.Month = todate.Month And tskend.Day > todate.Day Then
+                    skipitem = True
                 End If
-                If tsk Then
+                If skipitem Then
                     Continue For
                 End If
                 If aptt.Location = "" Then
@@ -584,7 +584,7 @@ newst:
                 tsyear = aptt.Start.Year
                 strt = tyear & "/" & tmnth & "/" & tday
                 fin = tsyear & "/" & tsmnth & "/" & tsday
-                Select Case findstr
+                Select Case datefmt
                     Case "0"
                         strt = tmnth & "/" & tday & "/" & tyear
                         fin = tsmnth & "/" & tsday & "/" & tsyear
@@ -616,8 +616,8 @@ newst:
             End If
         Next
         ' In appointment mode the chart range is exactly the requested from and to dates.
-        strtdt = ffinishdate
-        enddt = tfinishdate
+        strtdt = fromdate
+        enddt = todate
 Middle:
         ' Fixes the range in task mode. With no dated tasks, the range becomes two months ending
         ' two months after the chart's current date.
@@ -648,10 +648,10 @@ Middle:
             ' Falls back to a range starting at the opt3 cut-off date and ending three months
             ' after it when the end is still before 1950.
             If enddt.Year < 1950 Then
-                enddt = ffinishdate
+                enddt = fromdate
                 enddt = enddt.AddMonths(3)
                 If enddt.Day < 30 Then enddt = enddt.AddDays(-(enddt.Day))
-                strtdt = ffinishdate
+                strtdt = fromdate
                 If strtdt.Day > 1 Then
                     strtdt = strtdt.AddDays(-(strtdt.Day - 1))
                 End If
@@ -687,7 +687,7 @@ Middle:
         ' Dates are written without leading zeros, for example year/3/5, in the chart's own order.
         strt = CStr(strtdt.Year) & "/" & CStr(strtdt.Month) & "/" & CStr(strtdt.Day)
         fin = CStr(enddt.Year) & "/" & CStr(enddt.Month) & "/" & CStr(enddt.Day)
-        Select Case findstr
+        Select Case datefmt
             Case "0"
                 strt = CStr(strtdt.Month) & "/" & CStr(strtdt.Day) & "/" & CStr(strtdt.Year)
                 fin = CStr(enddt.Month) & "/" & CStr(enddt.Day) & "/" & CStr(enddt.Year)
@@ -709,38 +709,38 @@ Middle:
                 ' the default date. The #12:00:00 AM# check below skips that slot. milcnt counts
                 ' found dates plus one here and is later reused as the row number.
                 ReDim rx(1)
-                tsk = False
+                skipitem = False
                 If aptt.Class = 26 Then
                     ' Non-recurring appointments were fully handled by the first pass. Patterns
                     ' that end before the from-date or start after the to-date yield nothing.
                     If aptt.IsRecurring Then
-                        tskx = aptt.GetRecurrencePattern()
-                        If tskx.PatternEndDate < ffinishdate Then tsk = True
-                        If tskx.PatternStartDate > tfinishdate Then tsk = True
+                        pattern = aptt.GetRecurrencePattern()
+                        If pattern.PatternEndDate < fromdate Then skipitem = True
+                        If pattern.PatternStartDate > todate Then skipitem = True
                     Else
-                        tsk = True
+                        skipitem = True
                     End If
-                    If tsk Then
+                    If skipitem Then
                         Continue For
                     End If
                     ' Outlook recurrence types are: 0 daily, 1 weekly, 2 monthly, 3 nth weekday of
                     ' the month, 5 yearly, and 6 nth weekday of a given month. Any other type adds
                     ' nothing.
-                    Select Case CInt(tskx.RecurrenceType)
+                    Select Case CInt(pattern.RecurrenceType)
                         Case 0
-                            dtx = tskx.PatternStartDate
+                            dtx = pattern.PatternStartDate
                             ' The pattern start itself is never added here, only later
                             ' occurrences. An Interval below 1 is treated as 1 day.
-                            dtx = dtx.AddDays(tskx.Interval)
+                            dtx = dtx.AddDays(pattern.Interval)
                             Do
-                                If dtx > tskx.PatternEndDate Or dtx > tfinishdate Then Exit Do
-                                If dtx >= ffinishdate And dtx <= tfinishdate Then
+                                If dtx > pattern.PatternEndDate Or dtx > todate Then Exit Do
+                                If dtx >= fromdate And dtx <= todate Then
                                     ' A deleted exception whose OriginalDate equals this date
                                     ' removes the occurrence. The same check repeats in every
                                     ' pattern type.
-                                    For d = 1 To tskx.Exceptions.Count
-                                        If tskx.Exceptions.Item(d).Deleted = True Then
-                                            If dtx = tskx.Exceptions.Item(d).OriginalDate Then
+                                    For d = 1 To pattern.Exceptions.Count
+                                        If pattern.Exceptions.Item(d).Deleted = True Then
+                                            If dtx = pattern.Exceptions.Item(d).OriginalDate Then
                                                 GoTo dcont
                                             End If
                                         End If
@@ -750,14 +750,14 @@ Middle:
                                     milcnt += 1
                                 End If
 dcont:
-                                If tskx.Interval < 1 Then
+                                If pattern.Interval < 1 Then
                                     dtx = dtx.AddDays(1)
                                 Else
-                                    dtx = dtx.AddDays(tskx.Interval)
+                                    dtx = dtx.AddDays(pattern.Interval)
                                 End If
                             Loop
                         Case 1
-                            dtx = tskx.PatternStartDate
+                            dtx = pattern.PatternStartDate
                             ' Rewinds to the Sunday of the starting week so the weekly step always
                             ' lands on a week start.
                             If dtx.DayOfWeek = DayOfWeek.Sunday Then GoTo wpk
@@ -769,17 +769,17 @@ dcont:
                                 End If
                             Loop
 wpk:
-                            Do Until dtx > tskx.PatternEndDate Or dtx > tfinishdate
+                            Do Until dtx > pattern.PatternEndDate Or dtx > todate
                                 Do
-                                    If dtx > tskx.PatternStartDate And dtx <= tskx.PatternEndDate Then
+                                    If dtx > pattern.PatternStartDate And dtx <= pattern.PatternEndDate Then
                                         ' A day is in the pattern when its bit is set in
                                         ' DayOfWeekMask. For example, Wednesday gives 8, and a
                                         ' mask of 10 (Monday + Wednesday) And 8 is nonzero.
-                                        If bindays(dtx.DayOfWeek) And tskx.DayOfWeekMask Then
-                                            If dtx >= ffinishdate And dtx <= tfinishdate Then
-                                                For d = 1 To tskx.Exceptions.Count
-                                                    If tskx.Exceptions.Item(d).Deleted = True Then
-                                                        If dtx = tskx.Exceptions.Item(d).OriginalDate Then
+                                        If bindays(dtx.DayOfWeek) And pattern.DayOfWeekMask Then
+                                            If dtx >= fromdate And dtx <= todate Then
+                                                For d = 1 To pattern.Exceptions.Count
+                                                    If pattern.Exceptions.Item(d).Deleted = True Then
+                                                        If dtx = pattern.Exceptions.Item(d).OriginalDate Then
                                                             GoTo enddte
                                                         End If
                                                     End If
@@ -806,10 +806,10 @@ enddte:
                                         End If
                                     Loop
                                 End If
-                                If tskx.Interval < 1 Then
+                                If pattern.Interval < 1 Then
                                     dtx = dtx.AddDays(7)
                                 Else
-                                    dtx = dtx.AddDays(tskx.Interval * 7)
+                                    dtx = dtx.AddDays(pattern.Interval * 7)
                                 End If
                             Loop
                         Case 2
@@ -818,23 +818,23 @@ enddte:
                             ' result is the 15th of that same month, which is not after the start
                             ' and is dropped. The next month's 15th is kept. A DayOfMonth past the
                             ' end of a month, such as 31 in April, falls on its last day.
-                            dtx = tskx.PatternStartDate
-                            Do Until dtx > tskx.PatternEndDate Or dtx > tfinishdate
+                            dtx = pattern.PatternStartDate
+                            Do Until dtx > pattern.PatternEndDate Or dtx > todate
                                 Do Until dtx.Day = 1
                                     dtx = dtx.AddDays(-1)
                                 Loop
                                 Do
-                                    If dtx.Day = tskx.DayOfMonth Or dtx.Day = DateTime.DaysInMonth(dtx.Year, dtx.Month) Then
+                                    If dtx.Day = pattern.DayOfMonth Or dtx.Day = DateTime.DaysInMonth(dtx.Year, dtx.Month) Then
                                         Exit Do
                                     Else
                                         dtx = dtx.AddDays(1)
                                     End If
                                 Loop
-                                If dtx > tskx.PatternStartDate And dtx <= tskx.PatternEndDate Then
-                                    If dtx >= ffinishdate And dtx <= tfinishdate Then
-                                        For d = 1 To tskx.Exceptions.Count
-                                            If tskx.Exceptions.Item(d).Deleted = True Then
-                                                If dtx = tskx.Exceptions.Item(d).OriginalDate Then
+                                If dtx > pattern.PatternStartDate And dtx <= pattern.PatternEndDate Then
+                                    If dtx >= fromdate And dtx <= todate Then
+                                        For d = 1 To pattern.Exceptions.Count
+                                            If pattern.Exceptions.Item(d).Deleted = True Then
+                                                If dtx = pattern.Exceptions.Item(d).OriginalDate Then
                                                     GoTo econte
                                                 End If
                                             End If
@@ -845,10 +845,10 @@ enddte:
                                     End If
                                 End If
 econte:
-                                If tskx.Interval < 1 Then
+                                If pattern.Interval < 1 Then
                                     dtx = dtx.AddMonths(1)
                                 Else
-                                    dtx = dtx.AddMonths(tskx.Interval)
+                                    dtx = dtx.AddMonths(pattern.Interval)
                                 End If
                             Loop
                         ' Nth weekday of the month: counts days from day 1 whose bit is in the
@@ -858,29 +858,29 @@ econte:
                         Case 3
                             Dim counter1 As Integer
                             counter1 = 0
-                            dtx = tskx.PatternStartDate
-                            Do Until dtx.AddDays(1 - dtx.Day) > tskx.PatternEndDate Or dtx.AddDays(1 - dtx.Day) > tfinishdate
+                            dtx = pattern.PatternStartDate
+                            Do Until dtx.AddDays(1 - dtx.Day) > pattern.PatternEndDate Or dtx.AddDays(1 - dtx.Day) > todate
                                 Do Until dtx.Day = 1
                                     dtx = dtx.AddDays(-1)
                                 Loop
-                                Dim dum As Date
-                                dum = dtx.Date
+                                Dim lastmatch As Date
+                                lastmatch = dtx.Date
                                 For d = 1 To DateTime.DaysInMonth(dtx.Year, dtx.Month)
-                                    If bindays(dtx.DayOfWeek) And tskx.DayOfWeekMask Then
+                                    If bindays(dtx.DayOfWeek) And pattern.DayOfWeekMask Then
                                         counter1 += 1
-                                        dum = dtx
+                                        lastmatch = dtx
                                     End If
-                                    If counter1 = tskx.Instance Then
+                                    If counter1 = pattern.Instance Then
                                         Exit For
                                     End If
                                     dtx = dtx.AddDays(1)
                                 Next
-                                If counter1 <> tskx.Instance Then dtx = dum
-                                If dtx > tskx.PatternStartDate And dtx <= tskx.PatternEndDate Then
-                                    If dtx >= ffinishdate And dtx <= tfinishdate Then
-                                        For d = 1 To tskx.Exceptions.Count
-                                            If tskx.Exceptions.Item(d).Deleted = True Then
-                                                If dtx = tskx.Exceptions.Item(d).OriginalDate Then
+                                If counter1 <> pattern.Instance Then dtx = lastmatch
+                                If dtx > pattern.PatternStartDate And dtx <= pattern.PatternEndDate Then
+                                    If dtx >= fromdate And dtx <= todate Then
+                                        For d = 1 To pattern.Exceptions.Count
+                                            If pattern.Exceptions.Item(d).Deleted = True Then
+                                                If dtx = pattern.Exceptions.Item(d).OriginalDate Then
                                                     GoTo conte
                                                 End If
                                             End If
@@ -891,30 +891,30 @@ econte:
                                     End If
                                 End If
 conte:
-                                If tskx.Interval < 1 Then
+                                If pattern.Interval < 1 Then
                                     dtx = dtx.AddMonths(1)
                                 Else
-                                    dtx = dtx.AddMonths(tskx.Interval)
+                                    dtx = dtx.AddMonths(pattern.Interval)
                                 End If
                                 counter1 = 0
                             Loop
                         ' Yearly: rewinds to 1 January, advances month by month to MonthOfYear,
                         ' then day by day to DayOfMonth.
                         Case 5
-                            dtx = tskx.PatternStartDate
-                            Do Until dtx > tskx.PatternEndDate Or dtx > tfinishdate
+                            dtx = pattern.PatternStartDate
+                            Do Until dtx > pattern.PatternEndDate Or dtx > todate
                                 Do Until dtx.DayOfYear = 1
                                     dtx = dtx.AddDays(-1)
                                 Loop
                                 Do
-                                    If dtx.Month = tskx.MonthOfYear Then
+                                    If dtx.Month = pattern.MonthOfYear Then
                                         Exit Do
                                     Else
                                         dtx = dtx.AddMonths(1)
                                     End If
                                 Loop
                                 Do
-                                    If dtx.Day = tskx.DayOfMonth Then
+                                    If dtx.Day = pattern.DayOfMonth Then
                                         Exit Do
                                     Else
                                         dtx = dtx.AddDays(1)
@@ -922,12 +922,12 @@ conte:
                                 Loop
                                 ' Rejects a date whose day walk ran past the target month, such as
                                 ' DayOfMonth 30 in February.
-                                If dtx.Month = tskx.MonthOfYear And dtx.Day = tskx.DayOfMonth Then
-                                    If dtx > tskx.PatternStartDate And dtx <= tskx.PatternEndDate Then
-                                        If dtx >= ffinishdate And dtx <= tfinishdate Then
-                                            For d = 1 To tskx.Exceptions.Count
-                                                If tskx.Exceptions.Item(d).Deleted = True Then
-                                                    If dtx = tskx.Exceptions.Item(d).OriginalDate Then
+                                If dtx.Month = pattern.MonthOfYear And dtx.Day = pattern.DayOfMonth Then
+                                    If dtx > pattern.PatternStartDate And dtx <= pattern.PatternEndDate Then
+                                        If dtx >= fromdate And dtx <= todate Then
+                                            For d = 1 To pattern.Exceptions.Count
+                                                If pattern.Exceptions.Item(d).Deleted = True Then
+                                                    If dtx = pattern.Exceptions.Item(d).OriginalDate Then
                                                         GoTo debsa
                                                     End If
                                                 End If
@@ -940,46 +940,46 @@ conte:
                                 End If
 debsa:
                                 ' A missing interval steps 12 months.
-                                If tskx.Interval < 1 Then
+                                If pattern.Interval < 1 Then
                                     dtx = dtx.AddMonths(12)
                                 Else
-                                    dtx = dtx.AddMonths(tskx.Interval)
+                                    dtx = dtx.AddMonths(pattern.Interval)
                                 End If
                             Loop
                         ' Nth weekday within MonthOfYear, counted the same way as the monthly
                         ' nth-weekday case.
                         Case 6
                             Dim counter As Integer
-                            Dim dum As Date
+                            Dim lastmatch As Date
                             counter = 0
-                            dtx = tskx.PatternStartDate
-                            Do Until dtx.AddDays(1 - dtx.Day) > tskx.PatternEndDate Or dtx.AddDays(1 - dtx.Day) > tfinishdate
+                            dtx = pattern.PatternStartDate
+                            Do Until dtx.AddDays(1 - dtx.Day) > pattern.PatternEndDate Or dtx.AddDays(1 - dtx.Day) > todate
                                 Do Until dtx.DayOfYear = 1
                                     dtx = dtx.AddDays(-1)
                                 Loop
                                 Do
-                                    If dtx.Month = tskx.MonthOfYear Then
+                                    If dtx.Month = pattern.MonthOfYear Then
                                         Exit Do
                                     Else
                                         dtx = dtx.AddMonths(1)
                                     End If
                                 Loop
                                 For d = 1 To DateTime.DaysInMonth(dtx.Year, dtx.Month)
-                                    If bindays(dtx.DayOfWeek) And tskx.DayOfWeekMask Then
+                                    If bindays(dtx.DayOfWeek) And pattern.DayOfWeekMask Then
                                         counter += 1
-                                        dum = dtx
+                                        lastmatch = dtx
                                     End If
-                                    If counter = tskx.Instance Then
+                                    If counter = pattern.Instance Then
                                         Exit For
                                     End If
                                     dtx = dtx.AddDays(1)
                                 Next
-                                If counter <> tskx.Instance Then dtx = dum
-                                If dtx > tskx.PatternStartDate And dtx <= tskx.PatternEndDate Then
-                                    If dtx >= ffinishdate And dtx <= tfinishdate Then
-                                        For d = 1 To tskx.Exceptions.Count
-                                            If tskx.Exceptions.Item(d).Deleted = True Then
-                                                If dtx = tskx.Exceptions.Item(d).OriginalDate Then
+                                If counter <> pattern.Instance Then dtx = lastmatch
+                                If dtx > pattern.PatternStartDate And dtx <= pattern.PatternEndDate Then
+                                    If dtx >= fromdate And dtx <= todate Then
+                                        For d = 1 To pattern.Exceptions.Count
+                                            If pattern.Exceptions.Item(d).Deleted = True Then
+                                                If dtx = pattern.Exceptions.Item(d).OriginalDate Then
                                                     GoTo debdone
                                                 End If
                                             End If
@@ -990,10 +990,10 @@ debsa:
                                     End If
                                 End If
 debdone:
-                                If tskx.Interval < 1 Then
+                                If pattern.Interval < 1 Then
                                     dtx = dtx.AddMonths(1)
                                 Else
-                                    dtx = dtx.AddMonths(tskx.Interval)
+                                    dtx = dtx.AddMonths(pattern.Interval)
                                 End If
                                 counter = 0
                             Loop
@@ -1022,7 +1022,7 @@ debdone:
                                 tsyear = rx(rxi).Year
                                 strt = tyear & "/" & tmnth & "/" & tday
                                 fin = tsyear & "/" & tsmnth & "/" & tsday
-                                Select Case findstr
+                                Select Case datefmt
                                     Case "0"
                                         strt = tmnth & "/" & tday & "/" & tyear
                                         fin = tsmnth & "/" & tsday & "/" & tsyear
@@ -1082,7 +1082,7 @@ expst:
         appPrj = CreateObject("Outlook.application", "")
         nms = appPrj.GetNamespace("MAPI")
         Folder = nms.PickFolder()
-        msppPrj = GetObject(sort)
+        msppPrj = GetObject(docpath)
         msppPrj.use20columns()
         msppPrj.refresh()
         msppPrj.setstatusmessage("Initializing...")
@@ -1100,7 +1100,7 @@ expst:
                         pcnt = 0
                     End If
                     newtask = appPrj.CreateItem(3)
-                    newtask.subject = msppPrj.getcelltext(c, nwcl1)
+                    newtask.subject = msppPrj.getcelltext(c, namecol)
                     newtask.percentcomplete = pcnt
                     newtask.startdate = tsdate
                     newtask.duedate = tedate
@@ -1122,8 +1122,8 @@ expst:
             For c = 1 To numlines
                 tname = ""
                 lvl = msppPrj.getoutlinelevelstring(c)
-                lvls(lvl) = msppPrj.getcelltext(c, nwcl1)
-                cname = msppPrj.getcelltext(c, nwcl1)
+                lvls(lvl) = msppPrj.getcelltext(c, namecol)
+                cname = msppPrj.getcelltext(c, namecol)
                 For lvlcnt = 1 To lvl - 1
                     tname = tname & lvls(lvlcnt) & " : "
                 Next
@@ -1172,19 +1172,19 @@ badstart:
         ' reported as Outlook missing. A type mismatch (13) is reported as a missing template only
         ' while templateloaded is 0.
         If Err.Number = 287 Then
-            found = "Milestones was unable to gain access to Outlook." & vbCrLf & "You must allow access when prompted by Outlook in order to import tasks."
+            errmsg = "Milestones was unable to gain access to Outlook." & vbCrLf & "You must allow access when prompted by Outlook in order to import tasks."
         ElseIf Err.Number = 429 Then
-            found = "Milestones was unable to complete the import process." & vbCrLf & "Make sure that Microsoft Outlook v.2002 or later is installed on this machine."
+            errmsg = "Milestones was unable to complete the import process." & vbCrLf & "Make sure that Microsoft Outlook v.2002 or later is installed on this machine."
         ElseIf Err.Number = 13 Then
             If templateloaded = 0 Then
-                found = "Milestones was unable to load the required template." & vbCrLf & "Make sure that the default folder for Standard Templates contains 'olimport.mtp'" & vbCrLf & vbCrLf & "The settings for default folders can be found in Tools|Options|Folders," & vbCrLf & "and olimport.mtp is in the ...\MIVARA\Milestones Professional 2006\StandardTemplates folder."
+                errmsg = "Milestones was unable to load the required template." & vbCrLf & "Make sure that the default folder for Standard Templates contains 'olimport.mtp'" & vbCrLf & vbCrLf & "The settings for default folders can be found in Tools|Options|Folders," & vbCrLf & "and olimport.mtp is in the ...\MIVARA\Milestones Professional 2006\StandardTemplates folder."
             Else
-                found = "Error # " & Str(Err.Number) & " was generated by " & Err.Source & vbCrLf & Err.Description
+                errmsg = "Error # " & Str(Err.Number) & " was generated by " & Err.Source & vbCrLf & Err.Description
             End If
         Else
-            found = "Error # " & Str(Err.Number) & " was generated by " & Err.Source & vbCrLf & Err.Description
+            errmsg = "Error # " & Str(Err.Number) & " was generated by " & Err.Source & vbCrLf & Err.Description
         End If
-        MsgBox(found, MsgBoxStyle.MsgBoxSetForeground, "Error")
+        MsgBox(errmsg, MsgBoxStyle.MsgBoxSetForeground, "Error")
         Exit Sub
 ' Ends the run without a message.
 Cont:

@@ -211,7 +211,7 @@ Module Module1
                     arcount += 1
                 End If
             Next
-            GoTo expst
+            GoTo exporttasks
         End If
         If Left(callfrom, 4) = "opt6" Then
             currentfolder = True
@@ -236,7 +236,7 @@ Module Module1
                 fromdate = CDate(Left(daterange, 10))
                 todate = CDate(Right(daterange, 10))
             End If
-            GoTo ggo
+            GoTo checkfolder
         End If
         If nooption = True Then
             Exit Sub
@@ -257,7 +257,7 @@ pickf:
                 Folder = nms.GetDefaultFolder(9)
             End If
         End If
-ggo:
+checkfolder:
         ' An empty folder sends the user back to the picker rather than opening an empty chart.
         If Folder.Items.Count < 1 Then
             MsgBox("The selected folder contains no items.", MsgBoxStyle.Information, "Error")
@@ -309,7 +309,7 @@ fgood:
                 enddt = CDate("1900/1/1")
         End Select
 
-        If appointments Then GoTo newst
+        If appointments Then GoTo importappointments
         msppPrj.setstatusmessage("Importing Tasks...")
         milcnt = 1
         ' skipitem marks the current task to be skipped and is reset for each item.
@@ -520,8 +520,8 @@ fgood:
                 milcnt += 1
             End If
         Next
-        GoTo Middle
-newst:
+        GoTo setrange
+importappointments:
         ' In appointment mode the chart layout is set before any rows are written. This pass gives
         ' each appointment in the from/to range one row; occurrences of recurring ones are added
         ' later.
@@ -618,7 +618,7 @@ newst:
         ' In appointment mode the chart range is exactly the requested from and to dates.
         strtdt = fromdate
         enddt = todate
-Middle:
+setrange:
         ' Fixes the range in task mode. With no dated tasks, the range becomes two months ending
         ' two months after the chart's current date.
         If Not appointments Then
@@ -741,7 +741,7 @@ Middle:
                                     For d = 1 To pattern.Exceptions.Count
                                         If pattern.Exceptions.Item(d).Deleted = True Then
                                             If dtx = pattern.Exceptions.Item(d).OriginalDate Then
-                                                GoTo dcont
+                                                GoTo nextdaily
                                             End If
                                         End If
                                     Next
@@ -749,7 +749,7 @@ Middle:
                                     rx(milcnt - 1) = dtx
                                     milcnt += 1
                                 End If
-dcont:
+nextdaily:
                                 If pattern.Interval < 1 Then
                                     dtx = dtx.AddDays(1)
                                 Else
@@ -760,7 +760,7 @@ dcont:
                             dtx = pattern.PatternStartDate
                             ' Rewinds to the Sunday of the starting week so the weekly step always
                             ' lands on a week start.
-                            If dtx.DayOfWeek = DayOfWeek.Sunday Then GoTo wpk
+                            If dtx.DayOfWeek = DayOfWeek.Sunday Then GoTo weekloop
                             Do
                                 If dtx.DayOfWeek <> DayOfWeek.Sunday Then
                                     dtx = dtx.AddDays(-1)
@@ -768,7 +768,7 @@ dcont:
                                     Exit Do
                                 End If
                             Loop
-wpk:
+weekloop:
                             Do Until dtx > pattern.PatternEndDate Or dtx > todate
                                 Do
                                     If dtx > pattern.PatternStartDate And dtx <= pattern.PatternEndDate Then
@@ -780,7 +780,7 @@ wpk:
                                                 For d = 1 To pattern.Exceptions.Count
                                                     If pattern.Exceptions.Item(d).Deleted = True Then
                                                         If dtx = pattern.Exceptions.Item(d).OriginalDate Then
-                                                            GoTo enddte
+                                                            GoTo nextweekday
                                                         End If
                                                     End If
                                                 Next
@@ -790,7 +790,7 @@ wpk:
                                             End If
                                         End If
                                     End If
-enddte:
+nextweekday:
                                     If dtx.DayOfWeek = DayOfWeek.Saturday Then Exit Do
                                     dtx = dtx.AddDays(1)
                                 Loop
@@ -835,7 +835,7 @@ enddte:
                                         For d = 1 To pattern.Exceptions.Count
                                             If pattern.Exceptions.Item(d).Deleted = True Then
                                                 If dtx = pattern.Exceptions.Item(d).OriginalDate Then
-                                                    GoTo econte
+                                                    GoTo nextmonthly
                                                 End If
                                             End If
                                         Next
@@ -844,7 +844,7 @@ enddte:
                                         milcnt += 1
                                     End If
                                 End If
-econte:
+nextmonthly:
                                 If pattern.Interval < 1 Then
                                     dtx = dtx.AddMonths(1)
                                 Else
@@ -881,7 +881,7 @@ econte:
                                         For d = 1 To pattern.Exceptions.Count
                                             If pattern.Exceptions.Item(d).Deleted = True Then
                                                 If dtx = pattern.Exceptions.Item(d).OriginalDate Then
-                                                    GoTo conte
+                                                    GoTo nextnthweekday
                                                 End If
                                             End If
                                         Next
@@ -890,7 +890,7 @@ econte:
                                         milcnt += 1
                                     End If
                                 End If
-conte:
+nextnthweekday:
                                 If pattern.Interval < 1 Then
                                     dtx = dtx.AddMonths(1)
                                 Else
@@ -928,7 +928,7 @@ conte:
                                             For d = 1 To pattern.Exceptions.Count
                                                 If pattern.Exceptions.Item(d).Deleted = True Then
                                                     If dtx = pattern.Exceptions.Item(d).OriginalDate Then
-                                                        GoTo debsa
+                                                        GoTo nextyearly
                                                     End If
                                                 End If
                                             Next
@@ -938,7 +938,7 @@ conte:
                                         End If
                                     End If
                                 End If
-debsa:
+nextyearly:
                                 ' A missing interval steps 12 months.
                                 If pattern.Interval < 1 Then
                                     dtx = dtx.AddMonths(12)
@@ -980,7 +980,7 @@ debsa:
                                         For d = 1 To pattern.Exceptions.Count
                                             If pattern.Exceptions.Item(d).Deleted = True Then
                                                 If dtx = pattern.Exceptions.Item(d).OriginalDate Then
-                                                    GoTo debdone
+                                                    GoTo nextyearlynth
                                                 End If
                                             End If
                                         Next
@@ -989,7 +989,7 @@ debsa:
                                         milcnt += 1
                                     End If
                                 End If
-debdone:
+nextyearlynth:
                                 If pattern.Interval < 1 Then
                                     dtx = dtx.AddMonths(1)
                                 Else
@@ -1075,7 +1075,7 @@ debdone:
         Exit Sub
 ' Export flow: the chart document is opened by path with GetObject. Its rows are written as new
 ' Outlook task items (item type 3) in a picked folder.
-expst:
+exporttasks:
         ' templateloaded is 1, so a type mismatch in this flow is reported with its own number and
         ' description.
         templateloaded = 1
@@ -1166,7 +1166,7 @@ skiptsk:
 badstart:
         ' Error 91 (object variable not set) ends the run without any message.
         If Err.Number = 91 Then
-            GoTo Cont
+            GoTo quietend
         End If
         ' Error 429 is the runtime error for failing to create an ActiveX object, so it is
         ' reported as Outlook missing. A type mismatch (13) is reported as a missing template only
@@ -1187,6 +1187,6 @@ badstart:
         MsgBox(errmsg, MsgBoxStyle.MsgBoxSetForeground, "Error")
         Exit Sub
 ' Ends the run without a message.
-Cont:
+quietend:
     End Sub
 End Module
